@@ -21,6 +21,36 @@ Public Class WaveOut
     Private Declare Function waveOutReset Lib "winmm.dll" (ByVal WaveOutPtr As IntPtr) As Integer
     Private Declare Function waveOutClose Lib "winmm.dll" (ByVal WaveOutPtr As IntPtr) As Integer
 
+    ''' <summary>
+    ''' Opens the device for 16-bit PCM and prepares Buffers headers of one second of audio each,
+    ''' more than any block WaveOutPlay is given. err is set when the device cannot be opened.
+    ''' </summary>
+    Public Sub New(ByVal DeviceID As Integer, ByVal Channels As String, ByVal SamplesPerSec As Integer, ByVal Buffers As Integer, ByRef err As Boolean)
+        _DeviceID = DeviceID
+        _SamplesPerSec = SamplesPerSec
+        _WaveFormat.wFormatTag = Wave.WAVE_FORMAT_PCM
+        _WaveFormat.nChannels = If(Channels = "Mono", 1S, 2S)
+        _WaveFormat.nSamplesPerSec = _SamplesPerSec
+        _WaveFormat.wBitsPerSample = 16
+        _WaveFormat.nBlockAlign = _WaveFormat.nChannels * 2S
+        _WaveFormat.nAvgBytesPerSec = _SamplesPerSec * _WaveFormat.nBlockAlign
+
+        _Result = waveOutOpen(_WavePtr, _DeviceID, _WaveFormat, IntPtr.Zero, 0, Wave.CALLBACK_NULL)
+        If _Result <> Wave.MMSYSERR_NOERROR Then
+            err = True
+            Return
+        End If
+
+        _Buffers = Buffers
+        ReDim _WaveHeader(_Buffers - 1)
+        _HeaderHandle = GCHandle.Alloc(_WaveHeader, GCHandleType.Pinned)
+        For x As Integer = 0 To _Buffers - 1
+            _WaveHeader(x).dwBufferLength = _WaveFormat.nAvgBytesPerSec
+            _WaveHeader(x).lpData = Marshal.AllocHGlobal(_WaveHeader(x).dwBufferLength)
+            waveOutPrepareHeader(_WavePtr, _WaveHeader(x), Marshal.SizeOf(_WaveHeader(x)))
+        Next
+    End Sub
+
     Public Sub WaveOutPlay(ByVal Buffer() As Short)
         If _WaveHeader Is Nothing Then Exit Sub
         If _WavePtr = IntPtr.Zero Then Exit Sub
