@@ -1,0 +1,64 @@
+''' <summary>
+''' Stop, packet loss and errors through Client, as the window drives it.
+''' </summary>
+Public Class ClientTests
+
+    Private Function Listen(ByVal Scanner As Scanner, ByVal Packets As Integer) As String()
+        Dim Statistics As String() = Nothing
+        Dim Client As New Client(Url, WaveOutID)
+        AddHandler Client.UpdateGUI, Sub(Code, Data) If Code = 4 Then Statistics = Data
+        Client.Start()
+        Assert.True(WaitFor(Function() TotalPackets >= Packets))
+        Client.Close()
+        Assert.True(WaitFor(Function() Scanner.Saw("TEARDOWN")))
+        Return Statistics
+    End Function
+
+    <Fact>
+    Public Sub StopSendsTeardownAndShowsTheStatistics()
+        Reset()
+        Using Scanner As New Scanner(Noise(8000))
+            Dim Statistics As String() = Listen(Scanner, 60)
+            Assert.NotEqual("0", Statistics(0))
+            Assert.NotEqual("0", Statistics(1))
+            Assert.Matches("^00:00:0[12]$", Statistics(2))
+            Assert.Equal("0.00 %", Statistics(3))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DroppedPacketsShowAsLoss()
+        Reset()
+        Using Scanner As New Scanner(Noise(8000), Drop:=5)
+            ' One packet in five is dropped: one gap for every four received.
+            Dim Statistics As String() = Listen(Scanner, 40)
+            Assert.InRange(CDbl(Statistics(3).Replace(" %", String.Empty)), 20.0, 30.0)
+        End Using
+    End Sub
+
+    Private Function FirstError(ByVal Url As String) As String
+        Dim Message As String = Nothing
+        Dim Client As New Client(Url, WaveOutID)
+        AddHandler Client.UpdateGUI, Sub(Code, Data) If Code = 3 AndAlso Message Is Nothing Then Message = Data
+        Client.Start()
+        Client.Close()
+        Return Message
+    End Function
+
+    <Fact>
+    Public Sub ErrorsReachTheUser()
+        Reset()
+        Assert.EndsWith("Invalid URL Format", FirstError("rtsp:"))
+        Assert.EndsWith("Invalid URL Format", FirstError(String.Empty))
+        Assert.StartsWith("Unable To Open Connection To 127.0.0.1", FirstError(Url))
+
+        Environment.SetEnvironmentVariable("WINMM_OUTPUT", "/nonexistent/bcd536hp.pcm")
+        Dim Message As String = Nothing
+        Dim Client As New Client(Url, "Primary Sound Playback Device")
+        AddHandler Client.UpdateGUI, Sub(Code, Data) If Code = 3 Then Message = Data
+        Client.StartWaveOut()
+        Assert.Equal("Unable To Start Audio Playback", Message)
+        Assert.Null(Client.WaveOut1)
+    End Sub
+
+End Class
