@@ -2,6 +2,8 @@
 ''' Stop, packet loss and errors through Client, as the window drives it.
 ''' </summary>
 Public Class ClientTests
+    Inherits ProgramTest
+
 
     Private Function Listen(ByVal Scanner As Scanner, ByVal Packets As Integer) As String()
         Dim Statistics As String() = Nothing
@@ -16,7 +18,6 @@ Public Class ClientTests
 
     <Fact>
     Public Sub StopSendsTeardownAndShowsTheStatistics()
-        Reset()
         Using Scanner As New Scanner(Noise(8000))
             Dim Statistics As String() = Listen(Scanner, 60)
             Assert.NotEqual("0", Statistics(0))
@@ -28,7 +29,6 @@ Public Class ClientTests
 
     <Fact>
     Public Sub DroppedPacketsShowAsLoss()
-        Reset()
         Using Scanner As New Scanner(Noise(8000), Drop:=5)
             ' One packet in five is dropped: one gap for every four received.
             Dim Statistics As String() = Listen(Scanner, 40)
@@ -47,7 +47,6 @@ Public Class ClientTests
 
     <Fact>
     Public Sub ErrorsReachTheUser()
-        Reset()
         Assert.EndsWith("Invalid URL Format", FirstError("rtsp:"))
         Assert.EndsWith("Invalid URL Format", FirstError(String.Empty))
         Assert.StartsWith("Unable To Open Connection To 127.0.0.1", FirstError(Url))

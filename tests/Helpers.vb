@@ -1,9 +1,8 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' What the tests share: the settings file and the program's globals cleared between tests, the
-''' PCM file the sound stand-in writes, the main window as the program loads it, and the scanner
-''' stand-in run as its users run it.
+''' What the tests share: the settings file, the PCM file the sound stand-in writes, the main
+''' window as the program loads it, and the scanner stand-in run as its users run it.
 ''' </summary>
 Module Helpers
 
@@ -12,13 +11,6 @@ Module Helpers
     Public Const Url As String = "rtsp://127.0.0.1/au:scanner.au"
     Public Const StandInDevice As String = "PCM File Output (stand-in)"
 
-    Sub Reset()
-        File.Delete(ConfigFile)
-        File.Delete(PcmFile)
-        Environment.SetEnvironmentVariable("WINMM_OUTPUT", PcmFile)
-        ProgramClosing = False
-        ProgramFinishedLoading = False
-    End Sub
 
     Function OpenForm() As Form1
         Dim Form As Form1 = BCD536HP_Audio_Player.My.MyProject.Forms.Form1
@@ -105,3 +97,23 @@ Module Helpers
     End Class
 
 End Module
+
+''' <summary>
+''' Each test starts with no settings file, the program's globals cleared and the sound output in
+''' PcmFile, and leaves no settings file behind.
+''' </summary>
+Public MustInherit Class ProgramTest
+    Implements IDisposable
+
+    Protected Sub New()
+        File.Delete(ConfigFile)
+        File.Delete(PcmFile)
+        Environment.SetEnvironmentVariable("WINMM_OUTPUT", PcmFile)
+        ProgramClosing = False
+        ProgramFinishedLoading = False
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        File.Delete(ConfigFile)
+    End Sub
+End Class

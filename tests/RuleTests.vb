@@ -3,10 +3,11 @@
 ''' and the session's duration.
 ''' </summary>
 Public Class RuleTests
+    Inherits ProgramTest
+
 
     <Fact>
     Public Sub ReadConfigKeepsDefaultsForBadValuesAndMatchesKeysWithoutCase()
-        Reset()
         File.WriteAllLines(ConfigFile, {"[AUDIO LEVEL]=loud", "[audio mute]=true", "[PROGRAM LOCATION]=-5,20",
                                         "PLAYBACK DEVICE ID=Gone", "[TCP Scanner Port]=", "[URL 20]=rtsp://127.0.0.1/twenty", "[URL 3]=" & Url})
         ReadConfig()
@@ -18,7 +19,6 @@ Public Class RuleTests
         Assert.Equal("554", Form.Label21.Text)
         Assert.Equal({Url}, Form.ComboBox2.Items.Cast(Of String))
         Form.Dispose()
-        File.Delete(ConfigFile)
     End Sub
 
     <Fact>

@@ -2,10 +2,11 @@
 ''' The jobs of the main window, Form1, loaded as the program loads it.
 ''' </summary>
 Public Class WindowTests
+    Inherits ProgramTest
+
 
     <Fact>
     Public Sub StartShowsDefaultsAndDevices()
-        Reset()
         Dim Form As Form1 = OpenForm()
         Assert.Equal(PROGNAME & " " & General.VERSION, Form.Text)
         Assert.Equal({"rtsp://192.168.1.8/au:scanner.au"}, Form.ComboBox2.Items.Cast(Of String))
@@ -18,7 +19,6 @@ Public Class WindowTests
 
     <Fact>
     Public Sub ListenShowsPortsAndPlaysTheScannersAudio()
-        Reset()
         Dim Wav As Short() = Noise(8000)
         Using Scanner As New Scanner(Wav)
             Dim Form As Form1 = OpenForm()
@@ -43,7 +43,6 @@ Public Class WindowTests
 
     <Fact>
     Public Sub VolumeAndMuteReachThePlayingOutput()
-        Reset()
         Using Scanner As New Scanner(Enumerable.Range(0, 8000).Select(Function(i) CShort(If(i Mod 2 = 0, 8000, -8000))).ToArray())
             Dim Form As Form1 = OpenForm()
             Form.ComboBox2.Text = Url
@@ -74,7 +73,6 @@ Public Class WindowTests
 
     <Fact>
     Public Sub PlaybackDeviceFallsBackAndRestartsWhileListening()
-        Reset()
         File.WriteAllLines(ConfigFile, {"[PLAYBACK DEVICE ID]=Gone Device"})
         Using Scanner As New Scanner(Noise(8000))
             Dim Form As Form1 = OpenForm()
@@ -99,7 +97,6 @@ Public Class WindowTests
 
     <Fact>
     Public Sub AutoStartListensOnLaunchAndClosingStops()
-        Reset()
         File.WriteAllLines(ConfigFile, {"[AUTO START]=True", "[URL 0]=" & Url})
         Using Scanner As New Scanner(Noise(8000))
             Dim Form As Form1 = OpenForm()
@@ -111,7 +108,6 @@ Public Class WindowTests
 
     <Fact>
     Public Sub SettingsAreSavedOnCloseAndRestored()
-        Reset()
         Dim Form As Form1 = OpenForm()
         Form.Location = New Point(40, 30)
         Form.ComboBox1.SelectedItem = StandInDevice
@@ -134,7 +130,6 @@ Public Class WindowTests
         Assert.Equal({"554", "0.0.0.0", "0.0.0.0"}, {Form.Label21.Text, Form.Label23.Text, Form.Label24.Text})
         Assert.False(Form.CheckBox1.Checked)
         Form.Close()
-        File.Delete(ConfigFile)
     End Sub
 
 End Class
