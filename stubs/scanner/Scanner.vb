@@ -88,7 +88,7 @@ Module Scanner
         Dim Rtp As New UdpClient(0)
         Dim Session As String = New Random().Next(10000000, 99999999).ToString
         Dim ClientPort As Integer
-        Dim Sending As New ManualResetEvent(False)
+        Dim Sending As Boolean = False
         Dim Stopped As New ManualResetEvent(False)
 
         Try
@@ -115,8 +115,8 @@ Module Scanner
                     Case "SETUP"
                         Reply.Append("Transport: RTP/AVP;unicast;client_port=" & ClientPort & ";server_port=" & DirectCast(Rtp.Client.LocalEndPoint, IPEndPoint).Port & vbCrLf)
                     Case "PLAY"
-                        If Not Sending.WaitOne(0) Then
-                            Sending.Set()
+                        If Not Sending Then
+                            Sending = True
                             Dim Target As New IPEndPoint(DirectCast(Connection.Client.RemoteEndPoint, IPEndPoint).Address, ClientPort)
                             Dim Sender As New Thread(Sub() SendRtp(Rtp, Target, Stopped))
                             Sender.IsBackground = True
@@ -131,7 +131,7 @@ Module Scanner
         Catch ex As IOException
         End Try
         Stopped.Set()
-        If Not Sending.WaitOne(0) Then Rtp.Close()
+        If Not Sending Then Rtp.Close()
         Connection.Close()
 
     End Sub
