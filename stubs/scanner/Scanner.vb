@@ -37,6 +37,8 @@ Module Scanner
         End If
 
         Dim Listener As New TcpListener(IPAddress.Any, RtspPort)
+        ' A restart right after a session that was cut off still gets the port.
+        Listener.Server.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
         Listener.Start()
         Console.WriteLine("Listening on TCP port " & RtspPort)
         Do
