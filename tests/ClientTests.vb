@@ -4,7 +4,6 @@
 Public Class ClientTests
     Inherits ProgramTest
 
-
     Private Function Listen(ByVal Scanner As Scanner, ByVal Packets As Integer) As String()
         Dim Statistics As String() = Nothing
         Dim Client As New Client(Url, WaveOutID)

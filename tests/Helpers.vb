@@ -11,7 +11,6 @@ Module Helpers
     Public Const Url As String = "rtsp://127.0.0.1/au:scanner.au"
     Public Const StandInDevice As String = "PCM File Output (stand-in)"
 
-
     Function OpenForm() As Form1
         Dim Form As Form1 = BCD536HP_Audio_Player.My.MyProject.Forms.Form1
         Form.Show()

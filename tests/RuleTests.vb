@@ -5,7 +5,6 @@
 Public Class RuleTests
     Inherits ProgramTest
 
-
     <Fact>
     Public Sub ReadConfigKeepsDefaultsForBadValuesAndMatchesKeysWithoutCase()
         File.WriteAllLines(ConfigFile, {"[AUDIO LEVEL]=loud", "[audio mute]=true", "[PROGRAM LOCATION]=-5,20",

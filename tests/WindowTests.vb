@@ -4,7 +4,6 @@
 Public Class WindowTests
     Inherits ProgramTest
 
-
     <Fact>
     Public Sub StartShowsDefaultsAndDevices()
         Dim Form As Form1 = OpenForm()
