@@ -320,16 +320,16 @@ Public Class Client
 
                         If l1(x).StartsWith("server_port=") Then
 
-                            ' Only a single numeric value is taken. A value that does not parse,
-                            ' such as a range, leaves the port as it was.
-                            If IsNumeric(l1(x).Replace("server_port=", String.Empty)) Then
-                                _ServerPort = CInt(l1(x).Replace("server_port=", String.Empty))
+                            ' A range such as 6970-6971 gives its first port. A value that does
+                            ' not parse leaves the port as it was.
+                            If IsNumeric(l1(x).Replace("server_port=", String.Empty).Split("-"c)(0)) Then
+                                _ServerPort = CInt(l1(x).Replace("server_port=", String.Empty).Split("-"c)(0))
                             End If
 
                         ElseIf l1(x).StartsWith("client_port=") Then
 
-                            If IsNumeric(l1(x).Replace("client_port=", String.Empty)) Then
-                                _ClientPort = CInt(l1(x).Replace("client_port=", String.Empty))
+                            If IsNumeric(l1(x).Replace("client_port=", String.Empty).Split("-"c)(0)) Then
+                                _ClientPort = CInt(l1(x).Replace("client_port=", String.Empty).Split("-"c)(0))
                             End If
 
                         End If

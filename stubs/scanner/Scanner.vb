@@ -3,6 +3,7 @@
 ''' and answers SETUP, PLAY, GET_PARAMETER and TEARDOWN. After PLAY it sends the WAV file given on
 ''' its command line (16-bit PCM, mono, 8000 Hz) to the client's first client_port as mu-law RTP,
 ''' 160 samples every 20 ms, the file repeated until TEARDOWN or the end of the TCP connection.
+''' Its SETUP reply echoes the client_port range asked for and gives a server_port range.
 ''' With --drop N every Nth packet is not sent, though its sequence number is used up.
 ''' Usage: mono Scanner.exe [--drop N] file.wav
 ''' </summary>
@@ -90,6 +91,7 @@ Module Scanner
         Dim Rtp As New UdpClient(0)
         Dim Session As String = New Random().Next(10000000, 99999999).ToString
         Dim ClientPort As Integer
+        Dim ClientPorts As String = String.Empty
         Dim Sending As Boolean = False
         Dim Stopped As New ManualResetEvent(False)
 
@@ -106,7 +108,10 @@ Module Scanner
                     If Header.StartsWith("CSeq:", StringComparison.OrdinalIgnoreCase) Then CSeq = Header.Substring(5).Trim
                     If Header.StartsWith("Transport:", StringComparison.OrdinalIgnoreCase) Then
                         For Each Part As String In Header.Split(";"c)
-                            If Part.StartsWith("client_port=") Then ClientPort = CInt(Part.Substring(12).Split("-"c)(0))
+                            If Part.StartsWith("client_port=") Then
+                                ClientPorts = Part.Substring(12)
+                                ClientPort = CInt(ClientPorts.Split("-"c)(0))
+                            End If
                         Next
                     End If
                     Header = Reader.ReadLine()
@@ -115,7 +120,8 @@ Module Scanner
                 Dim Reply As New StringBuilder("RTSP/1.0 200 OK" & vbCrLf & "CSeq: " & CSeq & vbCrLf & "Session: " & Session & vbCrLf)
                 Select Case RequestLine.Split(" "c)(0)
                     Case "SETUP"
-                        Reply.Append("Transport: RTP/AVP;unicast;client_port=" & ClientPort & ";server_port=" & DirectCast(Rtp.Client.LocalEndPoint, IPEndPoint).Port & vbCrLf)
+                        Dim ServerPort As Integer = DirectCast(Rtp.Client.LocalEndPoint, IPEndPoint).Port
+                        Reply.Append("Transport: RTP/AVP;unicast;client_port=" & ClientPorts & ";server_port=" & ServerPort & "-" & (ServerPort + 1) & vbCrLf)
                     Case "PLAY"
                         If Not Sending Then
                             Sending = True
