@@ -251,10 +251,12 @@ Public Class Client
                 RaiseEvent UpdateGUI(3, "Unable To Open Connection" & vbCr & vbCr & "Invalid URL Format")
                 Return
             End If
-            _IPaddress = s(2)
+            ' A port given after the host name, as in rtsp://host:5554/, replaces 554.
+            Dim HostPort As String() = s(2).Split(":"c)
+            _IPaddress = HostPort(0)
 
             'create remote end point object
-            Dim EndPoint As New IPEndPoint((Dns.GetHostAddresses(Me._IPaddress))(0), 554)
+            Dim EndPoint As New IPEndPoint((Dns.GetHostAddresses(Me._IPaddress))(0), If(HostPort.Length > 1, CInt(HostPort(1)), 554))
 
             'create tcp socket
             Me._Socket = New Socket(EndPoint.AddressFamily, SocketType.Stream, ProtocolType.Tcp)

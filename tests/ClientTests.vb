@@ -1,12 +1,12 @@
 ''' <summary>
-''' Stop, packet loss and errors through Client, as the window drives it.
+''' Stop, packet loss, the URL's port and errors through Client, as the window drives it.
 ''' </summary>
 Public Class ClientTests
     Inherits ProgramTest
 
-    Private Function Listen(ByVal Scanner As Scanner, ByVal Packets As Integer) As String()
+    Private Function Listen(ByVal Scanner As Scanner, ByVal Packets As Integer, Optional ByVal Address As String = Url) As String()
         Dim Statistics As String() = Nothing
-        Dim Client As New Client(Url, WaveOutID)
+        Dim Client As New Client(Address, WaveOutID)
         AddHandler Client.UpdateGUI, Sub(Code, Data) If Code = 4 Then Statistics = Data
         Client.Start()
         Assert.True(WaitFor(Function() TotalPackets >= Packets))
@@ -32,6 +32,14 @@ Public Class ClientTests
             ' One packet in five is dropped: one gap for every four received.
             Dim Statistics As String() = Listen(Scanner, 40)
             Assert.InRange(CDbl(Statistics(3).Replace(" %", String.Empty)), 20.0, 30.0)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub APortInTheUrlIsTheOneConnectedTo()
+        Using Scanner As New Scanner(Noise(8000))
+            Assert.StartsWith("Unable To Open Connection To 127.0.0.1" & vbCr, FirstError("rtsp://127.0.0.1:1/au:scanner.au"))
+            Listen(Scanner, 10, "rtsp://127.0.0.1:554/au:scanner.au")
         End Using
     End Sub
 
