@@ -11,6 +11,7 @@ Public Class Wave
     Public Const WAVE_MAPPER As Integer = &HFFFFFFFF
     Public Const WAVE_FORMAT_PCM As Integer = &H1
     Public Const WHDR_DONE As Integer = &H1
+    Public Const WHDR_INQUEUE As Integer = &H10
     Public Const WOM_DONE As Integer = &H3BD
     Public Const CALLBACK_NULL As Integer = &H0&
     Public Const CALLBACK_WINDOW As Integer = &H10000

@@ -73,6 +73,11 @@ Public Class WaveOut
         Next
 
         Try
+            ' A header still queued from the last time round the ring is waited for, so that audio
+            ' still playing is not overwritten.
+            Do While (_WaveHeader(_CountBuffer).dwFlags And Wave.WHDR_INQUEUE) <> 0 AndAlso Not _ShutDown
+                Threading.Thread.Sleep(1)
+            Loop
             ' lpData must hold at least Buffer.Length * 2 bytes.
             Marshal.Copy(Buffer, 0, _WaveHeader(_CountBuffer).lpData, Buffer.Length)
             ' The length is in bytes, two per Short, so 512 samples give 1024.

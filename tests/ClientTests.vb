@@ -1,5 +1,6 @@
 ''' <summary>
-''' Stop, packet loss, the URL's port and errors through Client, as the window drives it.
+''' Stop, packet loss, the URL's port and errors through Client, as the window drives it, and the
+''' sound output's queue of blocks.
 ''' </summary>
 Public Class ClientTests
     Inherits ProgramTest
@@ -41,6 +42,19 @@ Public Class ClientTests
             Assert.StartsWith("Unable To Open Connection To 127.0.0.1" & vbCr, FirstError("rtsp://127.0.0.1:1/au:scanner.au"))
             Listen(Scanner, 10, "rtsp://127.0.0.1:554/au:scanner.au")
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub BlocksWrittenFasterThanTheyPlayAreAllPlayedInOrder()
+        Dim Err As Boolean
+        Dim Output As New WaveOut(0, "Mono", 8000, 2, Err)
+        Output.Level = 100
+        For Block As Short = 1 To 3
+            Output.WaveOutPlay(Enumerable.Repeat(Block, 800).ToArray())
+        Next
+        Assert.True(WaitFor(Function() New FileInfo(PcmFile).Length >= 4800))
+        Output.Dispose()
+        Assert.Equal(Enumerable.Range(1, 3).SelectMany(Function(b) Enumerable.Repeat(CShort(b), 800)), ReadPcm())
     End Sub
 
     Private Function FirstError(ByVal Url As String) As String
