@@ -65,18 +65,23 @@ static double now(void) {
     return t.tv_sec + t.tv_nsec / 1e9;
 }
 
+/* Takes the block at the head of the queue off it and marks it done. */
+static void finish(WAVEOUT *w) {
+    WAVEHDR *header = w->queue[w->head];
+    header->dwFlags = (header->dwFlags & ~WHDR_INQUEUE) | WHDR_DONE;
+    w->head = (w->head + 1) % QUEUE_SIZE;
+    w->count--;
+}
+
 static void *play(void *arg) {
     WAVEOUT *w = arg;
     struct timespec tick = {0, 1000000};
     pthread_mutex_lock(&w->lock);
     while (w->open) {
         while (w->count && now() >= w->due[w->head]) {
-            WAVEHDR *header = w->queue[w->head];
-            fwrite(header->lpData, 1, header->dwBufferLength, w->file);
+            fwrite(w->queue[w->head]->lpData, 1, w->queue[w->head]->dwBufferLength, w->file);
             fflush(w->file);
-            header->dwFlags = (header->dwFlags & ~WHDR_INQUEUE) | WHDR_DONE;
-            w->head = (w->head + 1) % QUEUE_SIZE;
-            w->count--;
+            finish(w);
         }
         pthread_mutex_unlock(&w->lock);
         nanosleep(&tick, NULL);
@@ -131,7 +136,8 @@ int waveOutWrite(WAVEOUT *handle, WAVEHDR *header, int size) {
         pthread_mutex_unlock(&handle->lock);
         return MMSYSERR_ERROR;
     }
-    if (handle->end < now()) handle->end = now();
+    double start = now();
+    if (handle->end < start) handle->end = start;
     handle->end += (double)header->dwBufferLength / handle->bytesPerSec;
     int last = (handle->head + handle->count++) % QUEUE_SIZE;
     handle->queue[last] = header;
@@ -145,8 +151,7 @@ int waveOutWrite(WAVEOUT *handle, WAVEHDR *header, int size) {
 int waveOutReset(WAVEOUT *handle) {
     if (!handle) return MMSYSERR_INVALHANDLE;
     pthread_mutex_lock(&handle->lock);
-    for (; handle->count; handle->count--, handle->head = (handle->head + 1) % QUEUE_SIZE)
-        handle->queue[handle->head]->dwFlags = (handle->queue[handle->head]->dwFlags & ~WHDR_INQUEUE) | WHDR_DONE;
+    while (handle->count) finish(handle);
     handle->end = 0;
     pthread_mutex_unlock(&handle->lock);
     return MMSYSERR_NOERROR;
