@@ -7,7 +7,7 @@ Imports System.Text
 
 Module General
 
-#Region "Giving Constants & Variables"
+#Region "Global Constants & Variables"
     Public Const PROGNAME As String = "BCD536HP Audio Player"
     Public Const VERSION As String = "0.03"
 
