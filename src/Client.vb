@@ -466,11 +466,11 @@ Public Class Client
             'Get Device ID
             If WaveOutID = String.Empty Then WaveOutID = "Primary Sound Playback Device"
             _Device = GetWaveOutDeviceID(WaveOutID)
-            ' 9999 is treated as "not found", and playback falls back to device -1 under the
+            ' 9999 is treated as "not found", and playback falls back to WAVE_MAPPER under the
             ' primary playback name.
             If _Device = 9999 Then
                 WaveOutID = "Primary Sound Playback Device"
-                _Device = -1
+                _Device = Wave.WAVE_MAPPER
             End If
 
             'Start WaveOut Device

@@ -222,8 +222,8 @@ Module General
 
         Dim numBytes As Integer = Marshal.SizeOf(WC)
 
-        ' -1 is WAVE_MAPPER in the waveOut API, which lets Windows pick the default output.
-        If StringName = "Primary Sound Playback Device" Then Return -1
+        ' WAVE_MAPPER lets Windows pick the default output.
+        If StringName = "Primary Sound Playback Device" Then Return Wave.WAVE_MAPPER
 
         For myWaveX = 0 To Wave.waveOutGetNumDevs() - 1
             myIdx = Wave.waveOutGetDevCaps(myWaveX, WC, numBytes)
