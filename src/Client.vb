@@ -217,7 +217,7 @@ Public Class Client
             LostPackets += 1
 
             'write to log
-            d("Packet Loss - " & CUInt(hdr_seq))
+            d("Packet Loss - " & hdr_seq)
 
         End If
 
@@ -256,7 +256,7 @@ Public Class Client
             _IPaddress = HostPort(0)
 
             'create remote end point object
-            Dim EndPoint As New IPEndPoint((Dns.GetHostAddresses(Me._IPaddress))(0), If(HostPort.Length > 1, CInt(HostPort(1)), 554))
+            Dim EndPoint As New IPEndPoint(Dns.GetHostAddresses(Me._IPaddress)(0), If(HostPort.Length > 1, CInt(HostPort(1)), 554))
 
             'create tcp socket
             Me._Socket = New Socket(EndPoint.AddressFamily, SocketType.Stream, ProtocolType.Tcp)
@@ -452,7 +452,7 @@ Public Class Client
     Public Sub StartWaveOut()
 
         Dim _Device As Integer                      'Playback Device
-        Dim err As Boolean = Nothing                'Startup Error Flag
+        Dim err As Boolean                          'Startup Error Flag
 
         'Dispose Of Any Existing WaveOut Objects
         If Not WaveOut1 Is Nothing Then
@@ -535,8 +535,8 @@ Public Class Client
         Dim sign As Integer = (mulaw And &H80)
 
         ' exponent is encoded in next 3 bits 
-        segment = CInt(mulaw And &H70) >> 4
-        magnitude = CInt(mulaw) And &HF
+        segment = (mulaw And &H70) >> 4
+        magnitude = mulaw And &HF
 
         'Get magnitude
         magnitude = (magnitude Or &H10)

@@ -276,7 +276,7 @@ Module General
         Dim OutNum As Double
         ' NumberStyles.Any also accepts signs, decimal points, exponents and thousands separators,
         ' so a True result does not prove the value is a whole number. Nothing gives False.
-        IsNumericStr = Double.TryParse(Convert.ToString(Expression), System.Globalization.NumberStyles.Any, System.Globalization.NumberFormatInfo.InvariantInfo, OutNum)
+        IsNumericStr = Double.TryParse(Expression, System.Globalization.NumberStyles.Any, System.Globalization.NumberFormatInfo.InvariantInfo, OutNum)
     End Function
 #End Region
 
@@ -343,7 +343,7 @@ Module General
                 bytData = System.Text.Encoding.ASCII.GetBytes(vbNewLine)
                 OutputFileStream.Write(bytData, 0, bytData.Length)
             Finally
-                If Not OutputFileStream Is Nothing Then CType(OutputFileStream, IDisposable).Dispose()
+                If Not OutputFileStream Is Nothing Then OutputFileStream.Dispose()
             End Try
         Catch eX As Exception
         End Try

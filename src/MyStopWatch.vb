@@ -37,7 +37,7 @@ Public NotInheritable Class MyStopWatch
     Public Function Peek() As Double
         ' Elapsed milliseconds rounded to one decimal. At 10,000,000 ticks per second, 12,345,678
         ' ticks gives 12345.678, which rounds to 12346 and then becomes 1234.6.
-        Return CLng((CDbl(GetValue() - _StartTime) / _Frequency) * 10000R) / 10.0R
+        Return CLng(((GetValue() - _StartTime) / _Frequency) * 10000R) / 10.0R
     End Function
 
     Private Function GetValue() As Long
